@@ -134,7 +134,7 @@ Friend Module CcmApi
     ''' The path is marshaled as an ANSI string, so characters outside the system code page do not
     ''' survive.
     ''' </summary>
-    Public Declare Function CcmSetLogfilePath Lib "CCMAPI.DLL" (ByVal path As String) As UInteger
+    Public Declare Function CcmSetLogfilePath Lib "CCMAPI.DLL" (<MarshalAs(UnmanagedType.LPStr)> ByVal path As String) As UInteger
     Public Declare Function CcmGetLogfilePath Lib "CCMAPI.DLL" (ByVal path As StringBuilder) As UInteger
 
 #End Region
