@@ -64,6 +64,13 @@ static double now(void) {
 
 static uint32_t capacity(int d) { return v[BUFFER_ON + d] ? v[BUFFER + d] : 1; }
 static uint32_t frameSize(int d) { return (d ? v[BLOCK_FD] / 2 : v[BLOCK]) * MICS; }
+/* Samples from the start of one frame to the next: half a block with overlap on. */
+static uint64_t hop(int d) { return d && v[OVERLAP] ? v[BLOCK_FD] / 2 : v[BLOCK + d]; }
+
+static void stop(void) {
+    if (running) stopped = now();
+    running = 0;
+}
 
 static int valid(int check, uint32_t x) {
     switch (check) {
@@ -83,7 +90,7 @@ static uint32_t set(int i, uint32_t x) {
     if (!valid(table[i].check, x)) R(INVALID_PARAMETER);
     if (table[i].check == FRAMES ? !x || x > MAX_FRAMES : table[i].check == TAKES && !x) R(PARAM_OUT_OF_RANGE);
     v[i] = x;
-    if (i == POWER && !x && running) { running = 0; stopped = now(); }
+    if (i == POWER && !x) stop();
     if (i != POWER) count[0] = count[1] = 0; /* held frames no longer match the settings */
     R(NONE);
 }
@@ -98,8 +105,7 @@ static uint32_t get(int i, uint32_t *x) {
 static void update(void) {
     uint64_t passed = ((running ? now() : stopped) - started) * v[RATE];
     for (int d = 0; d < 2; d++) {
-        uint64_t n = v[BLOCK + d], hop = d && v[OVERLAP] ? n / 2 : n;
-        for (; v[ON + d] && next[d] * hop + n <= passed; next[d]++) {
+        for (; v[ON + d] && next[d] * hop(d) + v[BLOCK + d] <= passed; next[d]++) {
             if (next[d] % ((uint64_t)v[TAKE + d] + v[SKIP + d]) >= v[TAKE + d]) continue;
             if (count[d] == capacity(d)) { head[d] = (head[d] + 1) % MAX_FRAMES; count[d]--; overflow = 1; }
             held[d][(head[d] + count[d]++) % MAX_FRAMES] = next[d];
@@ -130,7 +136,7 @@ static void frame(int d, uint64_t k, uint32_t *out, uint32_t transpose) {
         return;
     }
     static double x[2048], cosine[2048], sine[2048];
-    uint64_t start = k * (v[OVERLAP] ? n / 2 : n);
+    uint64_t start = k * hop(d);
     for (uint32_t i = 0; i < n; i++) { cosine[i] = cos(2 * M_PI * i / n); sine[i] = sin(2 * M_PI * i / n); }
     for (int m = 0; m < MICS; m++) {
         for (uint32_t i = 0; i < n; i++) x[i] = sample(start + i, m) * window(i, n);
@@ -193,7 +199,8 @@ uint32_t CcmOpen(void) {
 
 uint32_t CcmClose(void) {
     if (!opened) R(NOT_OPENED);
-    opened = running = 0;
+    stop();
+    opened = 0;
     R(NONE);
 }
 
@@ -262,8 +269,7 @@ uint32_t CcmStartInput(void) {
 
 uint32_t CcmStopInput(void) {
     if (!opened) R(NOT_OPENED);
-    if (running) stopped = now();
-    running = 0;
+    stop();
     R(NONE);
 }
 
