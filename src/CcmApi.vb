@@ -1,5 +1,3 @@
-Imports System.Text
-
 ''' <summary>
 ''' Bindings to CCMAPI.DLL. Each Declare is resolved on its first call. A missing DLL raises
 ''' DllNotFoundException, and a misspelled name raises EntryPointNotFoundException, only when that
