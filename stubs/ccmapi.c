@@ -28,6 +28,7 @@ static const struct { uint32_t code; const char *name; } errorNames[] = { ERRORS
 
 #define MICS 8
 #define MAX_FRAMES 1024
+#define MAX_BLOCK 2048
 #define FORMAT "CCM configuration 1"
 
 /* The settings; the second of each pair is the frequency domain's, so index + d picks domain d. */
@@ -50,7 +51,7 @@ static const uint32_t rates[] = { 10000, 12500, 20000, 25000, 40000, 50000 };
 
 static uint32_t v[SETTINGS], last, exceptions, opened, running, overflow;
 static char logPath[260];
-static double coefficients[2048];
+static double coefficients[MAX_BLOCK];
 /* Each domain's frame buffer: the indices of the frames held, oldest at head. */
 static uint64_t held[2][MAX_FRAMES], next[2];
 static uint32_t head[2], count[2];
@@ -75,9 +76,9 @@ static void stop(void) {
 static int valid(int check, uint32_t x) {
     switch (check) {
     case RATES:
-        for (int i = 0; i < 6; i++) if (x == rates[i]) return 1;
+        for (size_t i = 0; i < sizeof rates / sizeof *rates; i++) if (x == rates[i]) return 1;
         return 0;
-    case BLOCKS: return x >= 64 && x <= 2048 && !(x & (x - 1));
+    case BLOCKS: return x >= 64 && x <= MAX_BLOCK && !(x & (x - 1));
     case FLAG: return x <= 1;
     case WINDOWS: return x <= 3;
     }
@@ -135,7 +136,7 @@ static void frame(int d, uint64_t k, uint32_t *out, uint32_t transpose) {
             for (int m = 0; m < MICS; m++) out[transpose ? m * n + i : i * MICS + m] = sample(k * n + i, m);
         return;
     }
-    static double x[2048], cosine[2048], sine[2048];
+    static double x[MAX_BLOCK], cosine[MAX_BLOCK], sine[MAX_BLOCK];
     uint64_t start = k * hop(d);
     for (uint32_t i = 0; i < n; i++) { cosine[i] = cos(2 * M_PI * i / n); sine[i] = sin(2 * M_PI * i / n); }
     for (int m = 0; m < MICS; m++) {
@@ -189,7 +190,7 @@ uint32_t CcmGetMicrophoneCoordinates(uint32_t *buffer, uint32_t maxCoords, uint3
 uint32_t CcmOpen(void) {
     if (opened) R(DEVICE_IN_USE);
     for (int i = 0; i < SETTINGS; i++) v[i] = table[i].initial;
-    for (int i = 0; i < 2048; i++) coefficients[i] = 1;
+    for (int i = 0; i < MAX_BLOCK; i++) coefficients[i] = 1;
     logPath[0] = 0;
     running = overflow = count[0] = count[1] = 0;
     started = stopped = 0;
